@@ -90,7 +90,7 @@ Public Class WebServer
 
     Private Shared Function IndexOf(ByVal data As Byte(), ByVal text As String, ByVal start As Integer) As Integer
         Dim pattern As Byte() = Encoding.ASCII.GetBytes(text)
-        For at As Integer = Math.Max(start, 0) To data.Length - pattern.Length
+        For at As Integer = start To data.Length - pattern.Length
             Dim found As Boolean = True
             For i As Integer = 0 To pattern.Length - 1
                 If data(at + i) <> pattern(i) Then
