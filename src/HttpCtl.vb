@@ -261,48 +261,52 @@ Public Class HttpCtl
         Dim footerBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)
         '送信するファイル名を開く
         Dim fs As New System.IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read)
-        '送信するデータの長さを計算する
-        Dim contentLength As Long = headerBytes.Length + fs.Length + footerBytes.Length
-        'Content-Lengthヘッダの設定
-        request.ContentLength = contentLength
+        Try
+            '送信するデータの長さを計算する
+            Dim contentLength As Long = headerBytes.Length + fs.Length + footerBytes.Length
+            'Content-Lengthヘッダの設定
+            request.ContentLength = contentLength
 
 
-        ' Content-Length was fixed above as header + file + footer bytes, so exactly that many
-        ' must be written. Example: a 120-byte header, a 1000-byte file and a 25-character
-        ' boundary (footer 2+2+25+2+2 = 33) give 1153.
-        Dim stReq As System.IO.Stream = request.GetRequestStream()
-        '送信するファイル名からMIMEヘッダを作成し、送信する
-        stReq.Write(headerBytes, 0, headerBytes.Length)
+            ' Content-Length was fixed above as header + file + footer bytes, so exactly that many
+            ' must be written. Example: a 120-byte header, a 1000-byte file and a 25-character
+            ' boundary (footer 2+2+25+2+2 = 33) give 1153.
+            Dim stReq As System.IO.Stream = request.GetRequestStream()
+            '送信するファイル名からMIMEヘッダを作成し、送信する
+            stReq.Write(headerBytes, 0, headerBytes.Length)
 
 
-        ''バッファ
-        Dim buffer As Byte() = New Byte(fs.Length - 1) {}
-        Dim readLength As Integer = 0
+            ''バッファ
+            Dim buffer As Byte() = New Byte(fs.Length - 1) {}
+            Dim readLength As Integer = 0
 
-        ' The whole file is read into one buffer sized to its length, so it is held in memory
-        ' at once.
-        readLength = fs.Read(buffer, 0, buffer.Length)
-        stReq.Write(buffer, 0, readLength)
+            ' The whole file is read into one buffer sized to its length, so it is held in memory
+            ' at once.
+            readLength = fs.Read(buffer, 0, buffer.Length)
+            stReq.Write(buffer, 0, readLength)
 
 
-        '送信するファイル名からMIMEヘッダを作成し、送信する
-        stReq.Write(footerBytes, 0, footerBytes.Length)
+            '送信するファイル名からMIMEヘッダを作成し、送信する
+            stReq.Write(footerBytes, 0, footerBytes.Length)
 
-        ' Error statuses throw WebException here. A 2xx status other than 200, such as 201,
-        ' returns normally but yields False.
-        Dim response As HttpWebResponse = request.GetResponse
-        Dim resStream As Stream = response.GetResponseStream
-        Dim srRes As New StreamReader(resStream)
-        Console.WriteLine("{0}:{1}", response.StatusCode, _
-                response.StatusDescription)
-        If response.StatusCode = HttpStatusCode.OK Then
-            success = True
-        End If
+            ' Error statuses throw WebException here. A 2xx status other than 200, such as 201,
+            ' returns normally but yields False.
+            Dim response As HttpWebResponse = request.GetResponse
+            Dim resStream As Stream = response.GetResponseStream
+            Dim srRes As New StreamReader(resStream)
+            Console.WriteLine("{0}:{1}", response.StatusCode, _
+                    response.StatusDescription)
+            If response.StatusCode = HttpStatusCode.OK Then
+                success = True
+            End If
 
-        ' The body is read to the end and discarded.
-        srRes.ReadToEnd()
+            ' The body is read to the end and discarded.
+            srRes.ReadToEnd()
 
-        stReq.Close()
+            stReq.Close()
+        Finally
+            fs.Close()
+        End Try
 
         Return success
     End Function

@@ -84,6 +84,8 @@ Public Class HttpCtlTests
         ctl.setFileFormName("attachment")
         ctl.setContentType("application/x-test")
         Assert.True(ctl.uploadFile(local))
+        ' The upload has let go of the file, so it can be written again at once.
+        File.WriteAllBytes(local, data)
         File.Delete(local)
 
         Dim received As Stubs.ReceivedRequest = server.Requests.Single()
