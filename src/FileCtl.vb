@@ -48,10 +48,12 @@ Public Class FileCtl
         Dim cmd As Process
 
         cmd = Process.Start(prgName, argv)
-        ' This blocks until the program exits.
-        cmd.WaitForExit()
+        Using cmd
+            ' This blocks until the program exits.
+            cmd.WaitForExit()
 
-        Return cmd.ExitCode
+            Return cmd.ExitCode
+        End Using
     End Function
 
 End Class

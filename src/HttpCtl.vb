@@ -183,6 +183,7 @@ Public Class HttpCtl
                 Console.WriteLine(errorResponse.ResponseUri)
                 Console.WriteLine("{0}:{1}", errorResponse.StatusCode, _
                     errorResponse.StatusDescription)
+                errorResponse.Close()
             Else
                 Console.WriteLine(ex.Message)
             End If
@@ -302,6 +303,8 @@ Public Class HttpCtl
 
             ' The body is read to the end and discarded.
             srRes.ReadToEnd()
+            srRes.Close()
+            response.Close()
 
             stReq.Close()
         Finally
@@ -380,16 +383,18 @@ Public Class HttpCtl
                 ' marker can be tested in the While condition. Every other value is 0 to 255
                 ' and fits CByte.
                 Dim data As Integer
-                ' データを読み込む
-                While InlineAssignHelper(data, resStream.ReadByte()) <> -1
-                    ' データ出力
-                    fs.WriteByte(CByte(data))
-                End While
-
-                ' ファイルクローズ
-                fs.Close()
-                ' ストリームのクロース
-                resStream.Close()
+                Try
+                    ' データを読み込む
+                    While InlineAssignHelper(data, resStream.ReadByte()) <> -1
+                        ' データ出力
+                        fs.WriteByte(CByte(data))
+                    End While
+                Finally
+                    ' ファイルクローズ
+                    fs.Close()
+                    ' ストリームのクロース
+                    resStream.Close()
+                End Try
             End If
             response.Close()
 
@@ -411,6 +416,7 @@ Public Class HttpCtl
                 Console.WriteLine(errorResponse.ResponseUri)
                 Console.WriteLine("{0}:{1}", errorResponse.StatusCode, _
                     errorResponse.StatusDescription)
+                errorResponse.Close()
             Else
                 Console.WriteLine(ex.Message)
             End If
@@ -508,6 +514,7 @@ Public Class HttpCtl
                 Console.WriteLine(errorResponse.ResponseUri)
                 Console.WriteLine("{0}:{1}", errorResponse.StatusCode, _
                     errorResponse.StatusDescription)
+                errorResponse.Close()
             Else
                 Console.WriteLine(ex.Message)
             End If
