@@ -132,17 +132,17 @@ Public Class HttpCtl
 
         Try
             '証明書の読み込み
-            Dim brivonor As New System.Security.Cryptography.X509Certificates.X509Store( _
+            Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                     StoreLocation.CurrentUser)
-            brivonor.Open(OpenFlags.ReadOnly)
+            store.Open(OpenFlags.ReadOnly)
             ' With an empty store, one request goes out without a client certificate.
             ' Otherwise certificates are tried in store order, and the first call that returns
             ' ends the loop. If none passes the filter, nothing is sent and the result is
             ' False.
-            If brivonor.Certificates.Count > 0 Then
+            If store.Certificates.Count > 0 Then
                 Dim envBrivonorIssuer As Object = _
                         System.Environment.GetEnvironmentVariable(BRIVONOR_ISSUER)
-                For Each x As X509Certificate2 In brivonor.Certificates
+                For Each x As X509Certificate2 In store.Certificates
                     Console.WriteLine(x.ToString)
                     ' An unset variable compares equal to "", so every certificate is tried.
                     ' The match is a case-sensitive substring test: with the value Foo,
@@ -171,7 +171,7 @@ Public Class HttpCtl
             Else
                 success = uploadFile(fileName, Nothing)
             End If
-            brivonor.Close()
+            store.Close()
         Catch ex As WebException
             ' System.Net.WebExceptionStatusの値を調べます
             If ex.Status = WebExceptionStatus.ProtocolError Then
@@ -330,16 +330,16 @@ Public Class HttpCtl
         End If
         Try
             '証明書の読み込み
-            Dim brivonor As New System.Security.Cryptography.X509Certificates.X509Store( _
+            Dim store As New System.Security.Cryptography.X509Certificates.X509Store( _
                     StoreLocation.CurrentUser)
-            brivonor.Open(OpenFlags.ReadOnly)
+            store.Open(OpenFlags.ReadOnly)
             ' Certificate selection works as in uploadFile: an empty store means one request
             ' without a certificate, otherwise the first matching certificate whose request
             ' completes is used.
-            If brivonor.Certificates.Count > 0 Then
+            If store.Certificates.Count > 0 Then
                 Dim envBrivonorIssuer As Object = _
                         System.Environment.GetEnvironmentVariable(BRIVONOR_ISSUER)
-                For Each x As X509Certificate2 In brivonor.Certificates
+                For Each x As X509Certificate2 In store.Certificates
                     Console.WriteLine(x.ToString)
                     If envBrivonorIssuer <> "" And x.Issuer.IndexOf("CN=" & envBrivonorIssuer) < 0 Then
                         Continue For
@@ -364,7 +364,7 @@ Public Class HttpCtl
                 response = downloadFile(noCer)
             End If
 
-            brivonor.Close()
+            store.Close()
 
             ' Nothing here means the store had certificates but none passed the issuer filter,
             ' or every one hit SecureChannelFailure.
